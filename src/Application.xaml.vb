@@ -97,7 +97,7 @@ Public Class Application
                     Throw
                 End If
 
-                Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
+                System.Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
             End Try
         Next
         Logger.Info("Download successful.")
@@ -137,7 +137,7 @@ Public Class Application
                         Throw
                     End If
 
-                    Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
+                    System.Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
                 End Try
             Next
             Logger.Info("Download successful.")
