@@ -71,9 +71,9 @@ Public Class Application
         Directory.CreateDirectory(NetLoader2Dir)
         Logger.Info("NetLoader 2 directory created at: {0}", NetLoader2Dir)
 
-        ' Unrestrict the SecurityProtocol to allow contacting the site over HTTPS using TLS 1.0, TLS 1.1, TLS 1.2 or even old SSL protocol 3.0.
-        Logger.Info("Unrestricting the SecurityProtocol to TLS 1.0, 1.1, 1.2 or SSL 3.")
-        Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+        ' Restrict the SecurityProtocol to contacting the site over HTTPS using TLS 1.1 or TLS 1.2, not the broken SSL 3.0 or TLS 1.0.
+        Logger.Info("Restricting the SecurityProtocol to TLS 1.1 or 1.2.")
+        Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
 
         ' Download the instruction file specifying which files to download for NetLoader 2 which itself handles the selfupdate of NetLoader 1.
         Dim NetLoader2DownloadInstructionFileUrl = NetLoaderRoot & "NetLoader SelfUpdate/NetLoader 2/NetLoader Instructions.txt"
@@ -103,7 +103,7 @@ Public Class Application
         Logger.Info("Download successful.")
 
         Logger.Info("Loading the NetLoader 2 download instructions:" & vbCrLf & "{0}", NetLoader2DownloadInstructionFileContents)
-        Dim NetLoader2DownloadInstructions As String() = NetLoader2DownloadInstructionFileContents.Split({vbCrLf, vbLf}, StringSplitOptions.None)
+        Dim NetLoader2DownloadInstructions As String() = NetLoader2DownloadInstructionFileContents.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
 
         If NetLoader2DownloadInstructions.Count < 1 Then
             Throw New Exception("No download instructions present!")
@@ -159,6 +159,10 @@ Public Class Application
             .CreateNoWindow = True
         })
         Logger.Info("NetLoader 2 launched")
+
+        ' Drain the redirected output and error streams so NetLoader 2 never blocks on a full pipe.
+        process.BeginOutputReadLine()
+        process.BeginErrorReadLine()
 
         ' Wait for command to exit.
         Logger.Info("Waiting for NetLoader 2 to finish executing.")
